@@ -532,7 +532,9 @@ Public Class FileUpload
                     Return False
                 End Try
             Else
-                Return True
+                lblMessage.Text = "<br />File: '" + HttpUtility.HtmlEncode(strFile) + "' does not fit in the host space. The file has not been saved."
+                lblMessage.Visible = True
+                Return False
             End If
 
         Catch ex As Exception
@@ -622,6 +624,7 @@ Public Class FileUpload
         If ControlExtensions Is Nothing Then ControlExtensions = ""
         _HostFileExtensions = CStr(Me.ViewState.Item("HostFileExtensions"))
         If _HostFileExtensions Is Nothing Then _HostFileExtensions = ""
+        If ControlExtensions.Length = 0 Then ControlExtensions = _HostFileExtensions
 
         '; Return false and exist 
         '   if 
@@ -669,8 +672,8 @@ Public Class FileUpload
         ' Returns the control extensions that also occur in the host list, trimmed and
         ' lower-cased, in the control's order; entries are matched case-insensitively. For
         ' example, host "jpg,png,pdf" and control "PNG,gif,jpg" give {"png","jpg"}. An empty
-        ' control list, or one with no host match, gives Nothing, and the file list then stays
-        ' empty.
+        ' control list stands for the host list; one with no host match gives Nothing, and the
+        ' file list then stays empty.
         Dim ControlExtensions As String
         Dim ValidControlExtensions() As String
         Dim ValidHostExtensions() As String
@@ -681,6 +684,7 @@ Public Class FileUpload
         If ControlExtensions Is Nothing Then ControlExtensions = ""
         _HostFileExtensions = CStr(Me.ViewState.Item("HostFileExtensions"))
         If _HostFileExtensions Is Nothing Then _HostFileExtensions = ""
+        If ControlExtensions.Length = 0 Then ControlExtensions = _HostFileExtensions
 
         '; return if the host list empty
         If _HostFileExtensions.Trim.Length = 0 And Me._Standalone = False Then Return Nothing
@@ -940,9 +944,8 @@ Public Class FileUpload
     Public Property SelectedItems() As System.Collections.ArrayList Implements ObneVio.XMod.Extensibility.IFormControl.SelectedItems
         Get
             Dim result As New ArrayList
-            ' ddlInternalFiles is Nothing only before the child controls exist, so the
-            ' uploadandselect branch below applies only then.
-            If Not (ddlInternalFiles Is Nothing) Then
+            ' In uploadandselect mode the last uploaded file, kept in ViewState, is the selection.
+            If Not (ddlInternalFiles Is Nothing) AndAlso _DisplayMode <> "uploadandselect" Then
                 For Each item As ListItem In ddlInternalFiles.Items
                     ' Only selected items with a non-empty value count, which leaves out the "none
                     ' selected" entry.

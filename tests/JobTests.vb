@@ -140,3 +140,27 @@ Public Class FileListOnlyTests
         Assert.DoesNotContain("Add New File", page)
     End Sub
 End Class
+
+Public Class UploadAndSelectSite
+    Inherits Site
+    Public Sub New()
+        MyBase.New({"FileUpload.DisplayMode=uploadandselect"})
+    End Sub
+End Class
+
+Public Class UploadAndSelectTests
+    Implements IClassFixture(Of UploadAndSelectSite)
+
+    Private ReadOnly Site As UploadAndSelectSite
+
+    Public Sub New(ByVal site As UploadAndSelectSite)
+        Me.Site = site
+    End Sub
+
+    <Fact>
+    Public Sub SaveHandsOnTheUploadedFile()
+        Dim page As String = Site.Upload(Site.Get(), "s.txt")
+        Assert.Contains("The file was successfully uploaded.", page)
+        Assert.Equal({"Saved: s.txt = /Portals/0/docs/s.txt"}, Site.Results(Site.Save(page, Nothing)))
+    End Sub
+End Class

@@ -52,3 +52,55 @@ Public Class StandaloneTests
         Assert.Equal({"g.pdf"}, Directory.GetFiles(Site.Docs).Select(Function(f) Path.GetFileName(f)))
     End Sub
 End Class
+
+Public Class OpenSite
+    Inherits Site
+    Public Sub New()
+        MyBase.New({"FileUpload.Extensions="}, {"a.txt", "c.exe"})
+    End Sub
+End Class
+
+Public Class OpenTests
+    Implements IClassFixture(Of OpenSite)
+
+    Private ReadOnly Site As OpenSite
+
+    Public Sub New(ByVal site As OpenSite)
+        Me.Site = site
+    End Sub
+
+    <Fact>
+    Public Sub WithoutExtensionsTheHostListApplies()
+        Assert.Equal({"(None Selected)", "a.txt"}, Site.Options(Site.Get()))
+        Site.Upload(Site.Get(), "h.pdf")
+        Site.Upload(Site.Get(), "i.exe")
+        Assert.Equal({"a.txt", "c.exe", "h.pdf"}, Directory.GetFiles(Site.Docs).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
+    End Sub
+End Class
+
+Public Class HostSpaceSite
+    Inherits Site
+    Public Sub New()
+        MyBase.New({"HostSpace=1"}, {"a.txt"})
+    End Sub
+End Class
+
+Public Class HostSpaceTests
+    Implements IClassFixture(Of HostSpaceSite)
+
+    Private ReadOnly Site As HostSpaceSite
+
+    Public Sub New(ByVal site As HostSpaceSite)
+        Me.Site = site
+    End Sub
+
+    <Fact>
+    Public Sub AFileOverTheHostSpaceIsRefusedAndOneWithinIsSaved()
+        Dim page As String = Site.Upload(Site.Get(), "big.txt", New Byte(2 * 1024 * 1024) {})
+        Assert.Contains("File: 'big.txt' does not fit in the host space", Net.WebUtility.HtmlDecode(page))
+        Assert.Contains("type=""file""", page)
+        Assert.Equal({"(None Selected)", "a.txt"}, Site.Options(page))
+        Site.Upload(Site.Get(), "small.txt")
+        Assert.Equal({"a.txt", "small.txt"}, Directory.GetFiles(Site.Docs).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
+    End Sub
+End Class
