@@ -7,7 +7,7 @@ Imports System.Net.Sockets
 Imports System.Text.RegularExpressions
 Imports System.Xml
 
-Public Class Site
+Public Class ExampleSite
     Implements IDisposable
 
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "fileupload-" & Guid.NewGuid().ToString("N"))
@@ -16,7 +16,7 @@ Public Class Site
     Private Address As String
     Private Url As String
 
-    ''' <summary>Settings are "key=value" appSettings of web.config; files go into Portals/0/docs.</summary>
+    ''' <summary>Settings are "key=value" of the appSettings in web.config; files go into Portals/0/docs.</summary>
     Public Sub New(ByVal settings() As String, Optional ByVal files() As String = Nothing)
         Dim example As String = AppDomain.CurrentDomain.BaseDirectory
         Do Until File.Exists(Path.Combine(example, "example", "run"))
@@ -32,13 +32,7 @@ Public Class Site
         config.Load(Path.Combine(example, "web.config"))
         For Each setting As String In settings
             Dim pair() As String = setting.Split({"="c}, 2)
-            Dim node As XmlElement = CType(config.SelectSingleNode("//appSettings/add[@key='" & pair(0) & "']"), XmlElement)
-            If node Is Nothing Then
-                node = config.CreateElement("add")
-                node.SetAttribute("key", pair(0))
-                config.SelectSingleNode("//appSettings").AppendChild(node)
-            End If
-            node.SetAttribute("value", pair(1))
+            CType(config.SelectSingleNode("//appSettings/add[@key='" & pair(0) & "']"), XmlElement).SetAttribute("value", pair(1))
         Next
         config.Save(Path.Combine(Folder, "web.config"))
         For Each name As String In If(files, {})
@@ -112,11 +106,11 @@ Public Class Site
         Return Post(page, fields)
     End Function
 
-    Public Function Options(ByVal page As String) As String()
+    Public Shared Function Options(ByVal page As String) As String()
         Return (From m As Match In Regex.Matches(page, "<option (?:selected=""selected"" )?value=""[^""]*"">([^<]*)<") Select m.Groups(1).Value).ToArray()
     End Function
 
-    Public Function Results(ByVal page As String) As String()
+    Public Shared Function Results(ByVal page As String) As String()
         Return (From m As Match In Regex.Matches(page, "<p class=""result"">([^<]*)<") Select WebUtility.HtmlDecode(m.Groups(1).Value)).ToArray()
     End Function
 
