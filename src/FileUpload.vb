@@ -455,13 +455,13 @@ Public Class FileUpload
             '; If no file was selected, return
             If strFile.Length <= 0 Or ctrlFile.PostedFile.ContentLength <= 0 Then
                 ' These fields survive a postback only through ViewState. They are restored here
-                ' before returning so that BindControl, which the click handler calls next, builds
-                ' the directory from the portal home and not from empty strings.
+                ' before returning, as on the saving path below. Nothing was uploaded, so the click
+                ' handler shows no success message and keeps the upload panel open.
                 _PortalUploadDirectoryMapped = CStr(Me.ViewState("PortalUploadDirectoryMapped"))
                 _PortalUploadDirectory = CStr(Me.ViewState("PortalUploadDirectory"))
                 _PortalId = CInt(Me.ViewState("PortalId"))
                 _HostSpace = CInt(Me.ViewState("HostSpace"))
-                Return True
+                Return False
             End If
 
             '; Test for valid extensions; 
@@ -642,7 +642,7 @@ Public Class FileUpload
                 '; Finally uploaded filetype found in both lists => OK
                 Return True
             Else
-                If (ValidFilterExtensions.Length = 0) OrElse (ValidFilterExtensions.Length = ControlExtensions.Length) Then
+                If (ValidFilterExtensions.Length = 0) OrElse (ControlExtensions.Length = 0) Then
                     '; Wether control is rendered as or standalone, is not important
                     '   If there are no filters applied into displayed/presented filetypes
                     '   Accept the file

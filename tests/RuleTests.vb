@@ -18,6 +18,11 @@ Public Class RuleTests
             site.Upload(site.Get(), "f.txt")
             Assert.Equal({"a.txt", "b.png", "c.exe", "f.txt"}, Saved(site))
         End Using
+        Using site As New ExampleSite({"FileUpload.Extensions=c", "FileExtensions=c,txt"})
+            site.Upload(site.Get(), "m.txt")
+            site.Upload(site.Get(), "m.c")
+            Assert.Equal({"m.c"}, Saved(site))
+        End Using
     End Sub
 
     <Fact>
