@@ -610,7 +610,7 @@ Public Class FileUpload
         Dim FileExtension As String
         Dim ControlExtensions As String
         Dim ValidFilterExtensions() As String
-        Dim ValidDisallowExtensions() As String
+        Dim ValidHostExtensions() As String
 
         If ([file] Is Nothing) Or [file] Is "" Then Return False
 
@@ -632,11 +632,11 @@ Public Class FileUpload
         '       b) the host extensions collection is defined, the control extensions not defined and control IS in standalone mode
         If (_HostFileExtensions.Trim.Length = 0) And (_Standalone = False) Then Return False
 
-        ValidDisallowExtensions = _HostFileExtensions.Split(CChar(","))
+        ValidHostExtensions = _HostFileExtensions.Split(CChar(","))
         ValidFilterExtensions = ControlExtensions.Split(CChar(","))
 
         '; Test if the submitted file extension is within supported/allowed extensions
-        If ExtensionInList(FileExtension, ValidDisallowExtensions) OrElse (_Standalone = True) Then
+        If ExtensionInList(FileExtension, ValidHostExtensions) OrElse (_Standalone = True) Then
             '; So far, the file extension is allowed - check for any control restrictions
             If ExtensionInList(FileExtension, ValidFilterExtensions) Then
                 '; Finally uploaded filetype found in both lists => OK
